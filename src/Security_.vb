@@ -116,7 +116,7 @@ Public Class Security_
     Public Function GetUserInfo(ByVal pUserID As Int32) As TzSecUserInfo
         Dim TblSet As DataTable
         Dim Info As New TzSecUserInfo
-        TblSet = T11.OpenRecordSet("Select * From secwebUsersList Where User_Id = " & T11.IntToStr(pUserID))
+        TblSet = T11.OpenRecordSet("Select * From secWebUsers Where User_Id = " & T11.IntToStr(pUserID))
         If (TblSet IsNot Nothing) And (TblSet.Rows.Count <= 0) Then
             GetUserInfo = Nothing
         Else
@@ -368,7 +368,7 @@ Public Class Security_
             SaveSetting(101, "FirmInfo_Address", SetupData.FirmInfo_Address, 0, 0)
             SaveSetting(102, "FirmInfo_Phone", SetupData.FirmInfo_Phone, 0, 0)
             SaveSetting(103, "FirmInfo_Fax", SetupData.FirmInfo_Fax, 0, 0)
-            SaveSetting(104, "SetupData.CurBranch", SetupData.CurBranch, User_id, 0)
+            SaveSetting(104, "CurBranch", SetupData.CurBranch, User_id, 0)
             SaveSetting(105, "DepartmantName", SetupData.DepartmantName, User_id, DeptID)
 
             SaveSetting(106, "Audit_1_Cr_Footer1", SetupData.Audit_1_Cr_Footer1, User_id, DeptID)
@@ -386,7 +386,7 @@ Public Class Security_
 
 
             SaveSetting(116, "RentMaxDisc", SetupData.RentMaxDisc, 0, DeptID)
-            SaveSetting(117, "SetupData.TimeAM_PM", SetupData.TimeAM_PM, User_id, DeptID)
+            SaveSetting(117, "TimeAM_PM", SetupData.TimeAM_PM, User_id, DeptID)
             SaveSetting(118, "AutoMailSendLastDate", SetupData.AutoMailSendLastDate, 0, DeptID)
             SaveSetting(119, "AllowMailSender", SetupData.AllowMailSender, 0, DeptID)
             SaveSetting(120, "Mail.SenderAdress", SetupData.Mail_SenderAdress, 0, DeptID)
@@ -435,7 +435,7 @@ Public Class Security_
 
     Sub RedimScreen_List(ByRef orgin() As TzSecUsersFormPreviliges, ByVal leng As Integer)
         Dim Safe(leng) As TzSecUsersFormPreviliges
-        For I As Integer = 0 To Safe.Length - 1
+        For I As Integer = 0 To Math.Min(orgin.Length, Safe.Length) - 1
             CopyScreen_List(orgin(I), Safe(I))
         Next I
         ReDim orgin(leng)

@@ -77,10 +77,10 @@ Public Class SoftwareLockKeyGen
         Return S
     End Function
     Function ROR(ByVal S As String) As String
-        ROR = S(3) + copy(S, 1, 2)
+        ROR = S(2) + copy(S, 1, 2)
     End Function
     Function ROL(ByVal S As String) As String
-        ROL = copy(S, 2, 2) + S(1)
+        ROL = copy(S, 2, 2) + S(0)
     End Function
     Function SerialNumber(Optional ByVal Drive As String = "C:\") As String
         Dim VolumeSerialNumber As Integer
