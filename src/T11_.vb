@@ -52,7 +52,7 @@ Public Class T11_
 
     Public Function OpenRecordSet_(ByVal SQL As String, ByRef adapter As SqlClient.SqlDataAdapter, ByRef cn As SqlClient.SqlConnection, ByVal tblname As String) As DataSet
         Dim DS As New DataSet
-        If cn Is Nothing Then cn = NewConnection()
+        If cn Is Nothing Then cn = New SqlClient.SqlConnection(ConnectionString)
         adapter = New SqlClient.SqlDataAdapter(SQL, cn)
         Dim Builder As New SqlClient.SqlCommandBuilder(adapter)
         adapter.Fill(DS, tblname)
@@ -60,10 +60,15 @@ Public Class T11_
     End Function
 
     Public Sub Excute_SQL(ByRef cn As SqlClient.SqlConnection, ByVal SQL As String)
-        If cn Is Nothing Then cn = NewConnection()
-        If cn.State <> ConnectionState.Open Then cn.Open()
-        Dim cmd As New SqlClient.SqlCommand(SQL, cn)
-        cmd.ExecuteNonQuery()
+        If cn Is Nothing Then cn = New SqlClient.SqlConnection(ConnectionString)
+        Dim WasOpen As Boolean = (cn.State = ConnectionState.Open)
+        If Not WasOpen Then cn.Open()
+        Try
+            Dim cmd As New SqlClient.SqlCommand(SQL, cn)
+            cmd.ExecuteNonQuery()
+        Finally
+            If Not WasOpen Then cn.Close()
+        End Try
     End Sub
 
     Public Sub Exec_S(ByVal SQL As String)
