@@ -7,7 +7,7 @@ Public Class T11_
     Private AccessFile As String = ""
 
     Public Sub New(ByVal key_ As String, ByVal IsAcess_ As Boolean, ByVal AccessPassword_ As String, ByVal IniPath_ As String, ByVal Unused As Boolean)
-        Dim Line As String
+        Dim Line, Name As String
         Dim I As Integer
         Key = key_
         IsAccess = IsAcess_
@@ -16,8 +16,9 @@ Public Class T11_
         For Each Line In System.IO.File.ReadAllLines(IniPath)
             I = Line.IndexOf("=")
             If I > 0 Then
-                If Line.Substring(0, I).Trim.ToUpper = "ConnectionString".ToUpper Then ConnectionString = Line.Substring(I + 1).Trim
-                If Line.Substring(0, I).Trim.ToUpper = "AccessFile".ToUpper Then AccessFile = Line.Substring(I + 1).Trim
+                Name = Line.Substring(0, I).Trim.ToUpper
+                If Name = "ConnectionString".ToUpper Then ConnectionString = Line.Substring(I + 1).Trim
+                If Name = "AccessFile".ToUpper Then AccessFile = Line.Substring(I + 1).Trim
             End If
         Next
     End Sub
