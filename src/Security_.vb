@@ -35,7 +35,7 @@ Public Class Security_
 
     Sub RedimSecUsersFormPreviliges(ByRef orgin() As TzSecUsersFormPreviliges, ByVal leng As Integer)
         Dim Safe(leng) As TzSecUsersFormPreviliges
-        For I As Integer = 0 To orgin.Length - 1
+        For I As Integer = 0 To Math.Min(orgin.Length, Safe.Length) - 1
             CopySecUsersFormPreviliges(orgin(I), Safe(I))
         Next I
         ReDim orgin(leng)
@@ -117,7 +117,7 @@ Public Class Security_
         Dim TblSet As DataTable
         Dim Info As New TzSecUserInfo
         TblSet = T11.OpenRecordSet("Select * From secWebUsers Where User_Id = " & T11.IntToStr(pUserID))
-        If (TblSet IsNot Nothing) And (TblSet.Rows.Count <= 0) Then
+        If (TblSet Is Nothing) OrElse (TblSet.Rows.Count <= 0) Then
             GetUserInfo = Nothing
         Else
             Dim Row As DataRow = TblSet.Rows(0)
@@ -140,7 +140,7 @@ Public Class Security_
         For I = 0 To ScreenSec.Length - 1
             CopySecUsersFormPreviliges(ScreenSec(I), R.ScreenSec(I))
         Next
-        If TblSet IsNot Nothing And (TblSet.Rows.Count > 0) Then
+        If TblSet IsNot Nothing AndAlso (TblSet.Rows.Count > 0) Then
             row = TblSet.Rows(0)
             R.User_id = T11.AsIntegerF(row("User_id"))
             R.User_name = T11.DecryptStr(T11.AsstringF(row("User_name")))
@@ -154,7 +154,7 @@ Public Class Security_
 
 
             TblSet = T11.OpenRecordSet("Select * From [secwebUsersList] Where [User_id] = " & T11.IntToStr(R.User_id))
-            If (TblSet IsNot Nothing) And (TblSet.Rows.Count > 0) Then
+            If (TblSet IsNot Nothing) AndAlso (TblSet.Rows.Count > 0) Then
                 For Each row In TblSet.Rows
                     I = GetFormIndex(R, T11.AsstringF(row("Sec_name")))
                     If (I <> -1) Then
@@ -218,7 +218,7 @@ Public Class Security_
         Dim Ok As Boolean = False
         Dim cn As SqlClient.SqlConnection = Nothing
         Try
-            If pFeatures = 0 Then
+            If pFeatures = "" Then
                 GetUserMainPerm(pParent_Id, pFeatures)
             End If
             T11.Excute_SQL(cn, "update [secUsers] set [wFeatures]='" & Replace(pFeatures, "'", "''") & "' where parent_Id=" & T11.IntToStr(pParent_Id) & "  ")
@@ -327,18 +327,18 @@ Public Class Security_
         SetupData.CurBranch = ReadSetting(103, "CurBranch", 0, User_id, 0)
         SetupData.DepartmantName = ReadSetting(105, "DepartmantName", "القسم", User_id, DeptID)
 
-        SetupData.Audit_1_Cr_Footer1 = ReadSetting(106, "Audit_1_Cr_Footer1", User_id, DeptID, 0)
-        SetupData.Audit_1_Cr_Footer2 = ReadSetting(107, "Audit_1_Cr_Footer2", User_id, DeptID, 0)
-        SetupData.Audit_1_Cr_Footer3 = ReadSetting(108, "Audit_1_Cr_Footer3", User_id, DeptID, 0)
-        SetupData.Audit_1_Cr_Footer4 = ReadSetting(109, "Audit_1_Cr_Footer4", User_id, DeptID, 0)
-        SetupData.Audit_1_Cr_Footer5 = ReadSetting(110, "Audit_1_Cr_Footer5", User_id, DeptID, 0)
+        SetupData.Audit_1_Cr_Footer1 = ReadSetting(106, "Audit_1_Cr_Footer1", "", User_id, DeptID)
+        SetupData.Audit_1_Cr_Footer2 = ReadSetting(107, "Audit_1_Cr_Footer2", "", User_id, DeptID)
+        SetupData.Audit_1_Cr_Footer3 = ReadSetting(108, "Audit_1_Cr_Footer3", "", User_id, DeptID)
+        SetupData.Audit_1_Cr_Footer4 = ReadSetting(109, "Audit_1_Cr_Footer4", "", User_id, DeptID)
+        SetupData.Audit_1_Cr_Footer5 = ReadSetting(110, "Audit_1_Cr_Footer5", "", User_id, DeptID)
 
 
-        SetupData.Audit_2_Deb_Footer1 = ReadSetting(111, "Audit_2_Deb_Footer1", User_id, DeptID, 0)
-        SetupData.Audit_2_Deb_Footer2 = ReadSetting(112, "Audit_2_Deb_Footer2", User_id, DeptID, 0)
-        SetupData.Audit_2_Deb_Footer3 = ReadSetting(113, "Audit_2_Deb_Footer3", User_id, DeptID, 0)
-        SetupData.Audit_2_Deb_Footer4 = ReadSetting(114, "Audit_2_Deb_Footer4", User_id, DeptID, 0)
-        SetupData.Audit_2_Deb_Footer5 = ReadSetting(115, "Audit_2_Deb_Footer5", User_id, DeptID, 0)
+        SetupData.Audit_2_Deb_Footer1 = ReadSetting(111, "Audit_2_Deb_Footer1", "", User_id, DeptID)
+        SetupData.Audit_2_Deb_Footer2 = ReadSetting(112, "Audit_2_Deb_Footer2", "", User_id, DeptID)
+        SetupData.Audit_2_Deb_Footer3 = ReadSetting(113, "Audit_2_Deb_Footer3", "", User_id, DeptID)
+        SetupData.Audit_2_Deb_Footer4 = ReadSetting(114, "Audit_2_Deb_Footer4", "", User_id, DeptID)
+        SetupData.Audit_2_Deb_Footer5 = ReadSetting(115, "Audit_2_Deb_Footer5", "", User_id, DeptID)
 
 
         SetupData.RentMaxDisc = ReadSetting(116, "RentMaxDisc", 0, 0, 0)
@@ -403,6 +403,8 @@ Public Class Security_
             SaveSetting(131, "UseWarning", SetupData.UseWarning, 0, 0)
             SaveSetting(132, "Warningdays", SetupData.Warningdays, 0, 0)
         Catch ex As Exception
+            T11.AddToLog(ex.Message, 0)
+            Throw
         End Try
     End Sub
 
@@ -668,7 +670,7 @@ Public Class Security_
         End If
     End Function
 
-    Public Function GetWebUserPermisstions(ByVal pUserName As Integer, ByRef R As TzSecUserInfo) As Boolean
+    Public Function GetWebUserPermisstions(ByVal pUserName As String, ByRef R As TzSecUserInfo) As Boolean
         Dim pUser_Id As Integer
 
         pUser_Id = T11.AsIntegerF(T11.DLookup("secWebUsers", "User_ID", " ( User_name = " & (T11.QuotedStr(T11.EncryptStr(pUserName))) & ") "))

@@ -19,12 +19,12 @@ Public Class SecurityDbTests
         Exec("INSERT INTO secUsers (User_ID, User_name, User_pass, Parent_Id, wFeatures) VALUES (@p0, @p1, @p2, @p3, @p4)", 51, "huda", Enc("pw"), 50, "")
         Dim Sec As New Security_(Key, False, "", IniPath)
         Dim Features As String = ""
-        Assert.True(Sec.OverrideChildrenPremissions(50, "0,0,0,0,0,0"))
+        Assert.True(Sec.OverrideChildrenPremissions(50, ""))
         Sec.GetUserMainPerm(51, Features)
         Assert.Equal("1,1,0,1,1,0", Features)
-        Assert.True(Sec.OverrideChildrenPremissions(50, "1,0,0,0,0,1"))
+        Assert.True(Sec.OverrideChildrenPremissions(50, "0,0,0,0,0,0"))
         Sec.GetUserMainPerm(51, Features)
-        Assert.Equal("1,0,0,0,0,1", Features)
+        Assert.Equal("0,0,0,0,0,0", Features)
     End Sub
 
     <Fact>
@@ -52,7 +52,7 @@ Public Class SecurityDbTests
         Assert.False(Sec.WebLogin_User("sara", "bad", UserId))
         Assert.False(Sec.IsWebUserNameValid(32, "sara"))
         Assert.True(Sec.IsWebUserNameValid(31, "sara"))
-        Sec.GetWebUserInfo(31, R)
+        Assert.True(Sec.GetWebUserPermisstions("sara", R))
         Assert.Equal("sara@rent.example", R.User_Email)
         Assert.Equal("سارة@rent.example", R.Email3)
         Assert.True(R.IsAdmin And R.Is_Active And R.Expires)
@@ -72,8 +72,9 @@ Public Class SecurityDbTests
     <Fact>
     Public Sub SettingsAreStoredAndReadBack()
         Dim Sec As New Security_(Key, False, "", IniPath)
-        Sec.ReadOptions(0, 0)
+        Sec.ReadOptions(7, 0)
         Assert.Equal("اسم الشركة", Sec.SetupData.FirmInfo_Name)
+        Assert.Equal("", Sec.SetupData.Audit_1_Cr_Footer1)
         Assert.Equal(587, Sec.SetupData.Mail_Port)
         Assert.Equal("smtp.gmail.com", New T11_(Key, False, "", IniPath, False).DLookup("Settings", "Setting_value", "Setting_name = 'Mail.Host'"))
         Sec.SetupData.FirmInfo_Name = "Rent Co"

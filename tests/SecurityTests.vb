@@ -12,6 +12,8 @@ Public Class SecurityTests
         Assert.Equal(Count + 2, Sec.ScreenSec.Length)
         Assert.Equal("Setup_Forms", Sec.ScreenSec(0).ScreenKey)
         Assert.Equal("Setup_Options", Sec.ScreenSec(Count - 1).ScreenKey)
+        Sec.RedimSecUsersFormPreviliges(Sec.ScreenSec, 0)
+        Assert.Equal("Setup_Forms", Sec.ScreenSec.Single.ScreenKey)
     End Sub
 
     <Fact>
