@@ -177,8 +177,7 @@ Public Class Security_
     Public Function IsAccountValid(ByVal pUserName As String, ByVal pPassword As String, ByRef puserID As Integer) As Boolean
         Dim RS As DataTable
         Dim Row As DataRow
-        Dim Valid As String
-        Dim EncPass As String
+        Dim Valid As Boolean
         puserID = 0
         RS = T11.OpenRecordSet("Select * From secUsers Where ( User_name = " & (T11.QuotedStr(pUserName)) & ") and (Parent_Id>0)")
         If RS Is Nothing Then
@@ -187,7 +186,6 @@ Public Class Security_
             IsAccountValid = False
         Else
             Row = RS.Rows(0)
-            EncPass = ""
             Valid = (T11.DecryptStr(Row("User_pass")) = pPassword)
             puserID = T11.AsIntegerF(Row("User_id"))
             RS.Dispose()
@@ -198,9 +196,6 @@ Public Class Security_
     Public Function Login_User(ByVal PUserName As String, ByVal pPassword As String, ByRef puserID As Integer) As Boolean
         Dim Valid As Boolean
         Valid = IsAccountValid(PUserName, pPassword, puserID)
-        If (Valid) Then
-        Else
-        End If
         IsLogIn = Valid
         Login_User = Valid
     End Function
@@ -231,12 +226,10 @@ Public Class Security_
 
     Public Function GetFirmFullchildCRI(ByVal Firm_id As Double) As String
         Dim CRI As String = ""
-        Dim i, j As Integer
         Dim S2, st As String
         Try
             Dim Tbl As DataTable = T11.OpenRecordSet("Select * From Firms where  [Parent_id] = " & T11.CurrToStr(Firm_id))
             If Tbl Is Nothing Then Return CRI
-            j = 0
             st = T11.CurrToStr(Firm_id)
             For Each Row As DataRow In Tbl.Rows
                 S2 = GetFirmFullchildCRI(T11.AscurrencyF(Row("Firm_id")))
@@ -621,10 +614,9 @@ Public Class Security_
     Public Function IsWebAccountValid(ByVal pUserName As String, ByVal pPassword As String, ByRef puserID As Integer) As Boolean
         Dim RS As DataTable
         Dim Row As DataRow
-        Dim Valid As String
-        Dim EncPass As String
+        Dim Valid As Boolean
         Dim FPerm As String
-        Dim k3 As Integer
+        Dim FUserID As Integer
         puserID = 0
         RS = T11.OpenRecordSet("Select * From secWebUsers Where ( User_name = " & (T11.QuotedStr(T11.EncryptStr(pUserName))) & ") ")
         If RS Is Nothing Then
@@ -633,17 +625,16 @@ Public Class Security_
             IsWebAccountValid = False
         Else
             Row = RS.Rows(0)
-            EncPass = ""
             Valid = (T11.DecryptStr(Row("User_pass")) = pPassword)
             If Valid Then
                 puserID = T11.AsIntegerF(Row("User_id"))
                 FPerm = T11.DecryptStr(T11.Asstring(Row("WFeatures")))
                 If FPerm = "" Then FPerm = "0,0,0,0"
-                k3 = T11.AsIntegerF(T11.GetToken(FPerm, ","))
-                EncPass = T11.GetToken(FPerm, ",")
+                FUserID = T11.AsIntegerF(T11.GetToken(FPerm, ","))
+                T11.GetToken(FPerm, ",")
                 Valid = (T11.GetToken(FPerm, ",") <> "0")
                 If Valid Then
-                    Valid = (puserID = k3)
+                    Valid = (puserID = FUserID)
                 End If
             End If
             RS.Dispose()
@@ -654,9 +645,6 @@ Public Class Security_
     Public Function WebLogin_User(ByVal PUserName As String, ByVal pPassword As String, ByRef puserID As Integer) As Boolean
         Dim Valid As Boolean
         Valid = IsWebAccountValid(PUserName, pPassword, puserID)
-        If (Valid) Then
-        Else
-        End If
         IsLogIn = Valid
         Return Valid
     End Function
@@ -706,16 +694,16 @@ Public Class Security_
             R.PrimaryEmail = (T11.DecryptStr(T11.AsstringF(Row("PrimaryEmail"))))
             R.SeconderyEmail = (T11.DecryptStr(T11.AsstringF(Row("SeconderyEmail"))))
             R.Email2 = (T11.DecryptStr(T11.AsstringF(Row("Email2"))))
-            R.Email3 = T11.Asstring(T11.DecryptStr(T11.AsstringF(Row("Email3"))))
+            R.Email3 = T11.DecryptStr(T11.AsstringF(Row("Email3")))
 
-            R.Features = T11.Asstring(T11.DecryptStr(T11.Asstring(Row("WFeatures"))))
+            R.Features = T11.DecryptStr(T11.Asstring(Row("WFeatures")))
             R.Expired = T11.AsBooleanF(Row("Expired"))
             R.Expire_date = T11.AsIntegerF(Row("Expire_date"))
             R.Expires = T11.AsBooleanF(Row("Expires"))
 
             s = R.Features
             If s = "" Then s = "0,0,0,0,0,0,0"
-            Dim T As String = T11.GetToken(s, ",")
+            T11.GetToken(s, ",")
             R.IsAdmin = (T11.GetToken(s, ",") <> "0")
             R.Is_Active = (T11.GetToken(s, ",") <> "0")
             S1.Dispose()
